@@ -8,7 +8,7 @@ Public Class Form1
         Dim wrp As Net.WebResponse
 
         ' Cargando la URI
-        Dim uri As New Uri("http://pawnserver.example")
+        Dim uri As New Uri("http://" & GetSetting("Prendario", "Keys", "ServerPrendario", "pawnserver.example"))
         Try
             ' Creamos el WebRequest
             wrq = Net.WebRequest.Create(uri)
@@ -204,7 +204,7 @@ Public Class Form1
 
     Private Function DriverPrendario()
         Dim nBuilder As NpgsqlConnectionStringBuilder = New NpgsqlConnectionStringBuilder
-        nBuilder.Host = "pawnserver.example"
+        nBuilder.Host = GetSetting("Prendario", "Keys", "ServerPrendario", "pawnserver.example")
         nBuilder.Password = "YOUR_SERVER_DB_PASSWORD"
         nBuilder.UserName = "sync_user"
         nBuilder.Port = "5432"
