@@ -49,6 +49,7 @@ Public Class Form1
 
         Dim dtb As New DataTable
         dtb = getTBL("select numero,bolsa,familia as categoria,idcat,prestamo,descripcion,estatus,precio,current_date as fecha, '" & Replace(sucursal, "'", "''") & "' as sucursal from prendas_group", Driver)
+        If dtb.Rows.Count = 0 Then Return "" ' sin filas no hay nada que insertar
         Dim stb As StringBuilder = New StringBuilder
         Dim str As String
         stb.Append("insert into prendas(")
@@ -66,7 +67,7 @@ Public Class Form1
             For Each dtc As DataColumn In dtb.Columns
                 Select Case dtc.DataType.Name.ToUpper
                     Case "STRING"
-                        stb.Append("" & "'" & drw.Item(dtc.ColumnName).ToString.Replace("'", """") & "'" & "")
+                        stb.Append("" & "'" & drw.Item(dtc.ColumnName).ToString.Replace("'", "''") & "'" & "")
                     Case "DATETIME"
                         If dtc.ColumnName.ToUpper = "HORA" Then
                             stb.Append("" & "'" & CDate(drw.Item(dtc.ColumnName)).ToString("HH:mm:ss") & "'::time")
@@ -90,6 +91,7 @@ Public Class Form1
     Private Function getContratos()
         Dim dtb As New DataTable
         dtb = getTBL("select contrato,curp,sucursal,bolsa,fecha,usuario,inicio,vencimiento,tipo_plazo,dia1,dia2 from contratos", Driver)
+        If dtb.Rows.Count = 0 Then Return "" ' sin filas no hay nada que insertar
         Dim stb As StringBuilder = New StringBuilder
         Dim str As String
         stb.Append("insert into contratos(")
@@ -112,10 +114,10 @@ Public Class Form1
                         If dtc.ColumnName.ToUpper = "HORA" Then
                             stb.Append("" & "'" & CDate(drw.Item(dtc.ColumnName)).ToString("HH:mm:ss") & "'::time")
                         Else
-                            stb.Append("" & "'" & CDate(drw.Item(dtc.ColumnName)).ToString("yyyy-MM-dd") & "'::date")
+                            stb.Append(If(IsDBNull(drw.Item(dtc.ColumnName)), "null::date", "" & "'" & CDate(drw.Item(dtc.ColumnName)).ToString("yyyy-MM-dd") & "'::date"))
                         End If
                     Case Else
-                        stb.Append(drw.Item(dtc.ColumnName))
+                        stb.Append(If(drw.Item(dtc.ColumnName).ToString.Length = 0, 0, drw.Item(dtc.ColumnName)))
 
                 End Select
                 stb.Append(",")
@@ -136,25 +138,29 @@ Public Class Form1
         Dim finTex As DateTime
         Dim cnt As NpgsqlConnection
 
-        Me.ListBox1.Items.Add("Inicio Carga Contratos")
+        Me.Invoke(Sub() Me.ListBox1.Items.Add("Inicio Carga Contratos"))
         iniText = Now
         cnt = New NpgsqlConnection(DriverPrendario)
         cnt.Open()
+        Dim trn As NpgsqlTransaction = cnt.BeginTransaction()
         execCommand("delete from contratos where sucursal = '" & sucursal.ToUpper.Replace("'", "''") & "'", DriverPrendario, cnt)
         execCommand(getContratos, DriverPrendario, cnt)
+        trn.Commit()
         cnt.Close()
         finTex = Now
         Dim difSec As Double = DateDiff(Microsoft.VisualBasic.DateInterval.Second, iniText, finTex)
-        Me.ListBox1.Items.Add(String.Format("Contratos Guardados en {0} Segundos", difSec))
+        Me.Invoke(Sub() Me.ListBox1.Items.Add(String.Format("Contratos Guardados en {0} Segundos", difSec)))
 
         iniText = Now
         cnt.Open()
+        trn = cnt.BeginTransaction()
         execCommand(String.Format("delete from prendas where sucursal = '{0}'", sucursal.ToUpper.Replace("'", "''")), DriverPrendario, cnt)
-        execCommand(getPrendas(sucursal), DriverPrendario, cnt)
+        execCommand(getPrendas(sucursal.ToUpper), DriverPrendario, cnt)
+        trn.Commit()
         cnt.Close()
         finTex = Now
         difSec = DateDiff(Microsoft.VisualBasic.DateInterval.Second, iniText, finTex)
-        Me.ListBox1.Items.Add(String.Format("Prendas Guardadas en {0} Segundos", difSec))
+        Me.Invoke(Sub() Me.ListBox1.Items.Add(String.Format("Prendas Guardadas en {0} Segundos", difSec)))
 
         iniText = Nothing
         cnt = Nothing
