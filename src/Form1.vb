@@ -67,12 +67,12 @@ Public Class Form1
             For Each dtc As DataColumn In dtb.Columns
                 Select Case dtc.DataType.Name.ToUpper
                     Case "STRING"
-                        stb.Append("" & "'" & drw.Item(dtc.ColumnName).ToString.Replace("'", "''") & "'" & "")
+                        stb.Append("'" & drw.Item(dtc.ColumnName).ToString.Replace("'", "''") & "'")
                     Case "DATETIME"
                         If dtc.ColumnName.ToUpper = "HORA" Then
-                            stb.Append("" & "'" & CDate(drw.Item(dtc.ColumnName)).ToString("HH:mm:ss") & "'::time")
+                            stb.Append("'" & CDate(drw.Item(dtc.ColumnName)).ToString("HH:mm:ss") & "'::time")
                         Else
-                            stb.Append("" & "'" & CDate(drw.Item(dtc.ColumnName)).ToString("yyyy-MM-dd") & "'::date")
+                            stb.Append("'" & CDate(drw.Item(dtc.ColumnName)).ToString("yyyy-MM-dd") & "'::date")
                         End If
                     Case Else
                         stb.Append(If(drw.Item(dtc.ColumnName).ToString.Length = 0, 0, drw.Item(dtc.ColumnName)))
@@ -112,9 +112,9 @@ Public Class Form1
                         stb.Append("'" & drw.Item(dtc.ColumnName).ToString.Replace("'", "''") & "'")
                     Case "DATETIME"
                         If dtc.ColumnName.ToUpper = "HORA" Then
-                            stb.Append("" & "'" & CDate(drw.Item(dtc.ColumnName)).ToString("HH:mm:ss") & "'::time")
+                            stb.Append("'" & CDate(drw.Item(dtc.ColumnName)).ToString("HH:mm:ss") & "'::time")
                         Else
-                            stb.Append(If(IsDBNull(drw.Item(dtc.ColumnName)), "null::date", "" & "'" & CDate(drw.Item(dtc.ColumnName)).ToString("yyyy-MM-dd") & "'::date"))
+                            stb.Append(If(IsDBNull(drw.Item(dtc.ColumnName)), "null::date", "'" & CDate(drw.Item(dtc.ColumnName)).ToString("yyyy-MM-dd") & "'::date"))
                         End If
                     Case Else
                         stb.Append(If(drw.Item(dtc.ColumnName).ToString.Length = 0, 0, drw.Item(dtc.ColumnName)))
